@@ -2,7 +2,7 @@ Imports System.ComponentModel
 
 <DesignerCategory("Code")>
 <ToolboxItem(True)>
-<ToolboxBitmap(GetType(FrontierBigOfficeButtonControl), "FrontierActorCursorControl.bmp")>
+<ToolboxBitmap(GetType(FrontierActorCursorControl), "FrontierActorCursorControl.bmp")>
 Public Class FrontierActorCursorControl
     Inherits UserControl
 

@@ -13,7 +13,7 @@ Imports System.Threading
 
 <DesignerCategory("Code")>
 <ToolboxItem(True)>
-<ToolboxBitmap(GetType(FrontierBigOfficeButtonControl), "FrontierCheckboxControl.bmp")>
+<ToolboxBitmap(GetType(FrontierCheckboxControl), "FrontierCheckboxControl.bmp")>
 <DefaultEvent("CheckedChanged")>
 Public Class FrontierCheckboxControl
     Inherits UserControl

@@ -3,7 +3,7 @@ Imports System.Drawing.Drawing2D
 
 <DesignerCategory("Code")>
 <ToolboxItem(True)>
-<ToolboxBitmap(GetType(FrontierBigOfficeButtonControl), "FrontierTrackbarControl.bmp")>
+<ToolboxBitmap(GetType(FrontierScrollbarControl), "FrontierTrackbarControl.bmp")>
 <DefaultEvent("ValueChanged")>
 Public Class FrontierScrollbarControl
     Inherits UserControl

@@ -222,6 +222,26 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Sucht eine lokalisierte Ressource vom Typ System.Byte[].
+        '''</summary>
+        Friend ReadOnly Property frame_012() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("frame_012", resourceCulture)
+                Return CType(obj,Byte())
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Sucht eine lokalisierte Ressource vom Typ System.Byte[].
+        '''</summary>
+        Friend ReadOnly Property frame_013() As Byte()
+            Get
+                Dim obj As Object = ResourceManager.GetObject("frame_013", resourceCulture)
+                Return CType(obj,Byte())
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Sucht eine lokalisierte Ressource vom Typ System.Drawing.Bitmap.
         '''</summary>
         Friend ReadOnly Property FrontierActor() As System.Drawing.Bitmap
@@ -361,6 +381,16 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  Sucht eine lokalisierte Ressource vom Typ System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property shingletexture() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("shingletexture", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Sucht eine lokalisierte Ressource vom Typ System.IO.UnmanagedMemoryStream.
         '''</summary>
         Friend ReadOnly Property sound_000() As System.IO.UnmanagedMemoryStream
@@ -390,9 +420,48 @@ Namespace My.Resources
         '''<summary>
         '''  Sucht eine lokalisierte Ressource vom Typ System.IO.UnmanagedMemoryStream.
         '''</summary>
+        Friend ReadOnly Property sound_012() As System.IO.UnmanagedMemoryStream
+            Get
+                Return ResourceManager.GetStream("sound_012", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Sucht eine lokalisierte Ressource vom Typ System.IO.UnmanagedMemoryStream.
+        '''</summary>
         Friend ReadOnly Property sound_error() As System.IO.UnmanagedMemoryStream
             Get
                 Return ResourceManager.GetStream("sound_error", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Sucht eine lokalisierte Ressource vom Typ System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property trackbarendcanbemirrored() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("trackbarendcanbemirrored", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Sucht eine lokalisierte Ressource vom Typ System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property trackbarmiddle() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("trackbarmiddle", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Sucht eine lokalisierte Ressource vom Typ System.Drawing.Bitmap.
+        '''</summary>
+        Friend ReadOnly Property trackbarpiecethatyoudrag() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("trackbarpiecethatyoudrag", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
             End Get
         End Property
         
