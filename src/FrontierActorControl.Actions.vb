@@ -200,6 +200,11 @@ Partial Public Class FrontierActorControl
         If req.WavBytes IsNot Nothing AndAlso req.WavBytes.Length > 0 Then
             ' Accessing Handle creates the window handle if it does not exist yet.
             FrontierSoundHub.TryPlay(Me.Handle, req.WavBytes, 100, 0, False)
+        ElseIf _optionalSapi4 Then
+            If _sapi4 Is Nothing Then _sapi4 = New Sapi4Host(Me)
+            Dim modeGuid As String = Nothing
+            If Not _sapi4ModeByCharacter.TryGetValue(CharacterName, modeGuid) Then modeGuid = Sapi4DefaultModeGuid
+            If _sapi4.Speak(req.Token, modeGuid, req.Text) Then _sapi4SpeakingToken = req.Token
         End If
 
         ' Positioned before Show so the balloon never appears at its default spot first.
@@ -344,8 +349,20 @@ Partial Public Class FrontierActorControl
 
         ' One-shot: time to hide.
         _balloonHideTimer.Stop()
+        ' A request whose speech still runs waits for Sapi4_SpeechEnded.
+        If _sapi4SpeakingToken <> 0 AndAlso _sapi4SpeakingToken = _currentSpeakToken Then Exit Sub
         ' HideBalloon also advances the queue, so each tick ends exactly one request.
         HideBalloon()
+    End Sub
+
+    ''' <summary>
+    ''' Called by name from Sapi4Host when a request's speech ends. A request whose hide timer has
+    ''' already fired ends here; otherwise its timer ends it.
+    ''' </summary>
+    Public Sub Sapi4_SpeechEnded(token As Integer)
+        If token <> _sapi4SpeakingToken Then Exit Sub
+        _sapi4SpeakingToken = 0
+        If token = _currentSpeakToken AndAlso Not _balloonHideTimer.Enabled Then HideBalloon()
     End Sub
 
     Private Sub HideBalloon()
@@ -598,6 +615,7 @@ Partial Public Class FrontierActorControl
     Private Sub FrontierActorControl_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
         CleanupEngine()
         CleanupDesignPreview()
+        If _sapi4 IsNot Nothing Then _sapi4.Dispose()
     End Sub
 
     Private Sub CleanupEngine()

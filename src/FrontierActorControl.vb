@@ -30,6 +30,7 @@ Partial Public Class FrontierActorControl
     Public Sub StopSpeaking()
         ' Stop any currently playing sound(s) tied to this control/handle.
         FrontierSoundHub.StopAll()
+        If _sapi4 IsNot Nothing Then _sapi4.StopAll()
 
         StopSpeakingInternal(clearQueue:=True)
     End Sub
@@ -249,6 +250,10 @@ Partial Public Class FrontierActorControl
     Public Property Sapi4DefaultModeGuid As String = ""
 
     Private ReadOnly _sapi4ModeByCharacter As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>Created at the first request that OptionalSAPI4 hands it.</summary>
+    Private _sapi4 As Sapi4Host = Nothing
+    ''' <summary>The token whose speech still runs; its balloon waits for Sapi4_SpeechEnded.</summary>
+    Private _sapi4SpeakingToken As Integer = 0
 
     ' ---- Scale support ----
     Private _scalePercent As Integer = 100

@@ -47,6 +47,20 @@ Friend NotInheritable Class Sapi4Host
         _thread.Start()
     End Sub
 
+    ''' <summary>
+    ''' Waits until the worker has tried to create the engine. Returns False when there is none; else
+    ''' the text is queued, and its end reaches the owner's Sapi4_SpeechEnded(token).
+    ''' </summary>
+    Public Function Speak(token As Integer, modeGuid As String, text As String) As Boolean
+        _readyEvent.WaitOne()
+        If Not _createSucceeded Then Return False
+        SyncLock _lock
+            _queue.Enqueue(New SpeakItem(token, modeGuid, text))
+            Monitor.Pulse(_lock)
+        End SyncLock
+        Return True
+    End Function
+
     ''' <summary>Clears waiting items and stops the current speech.</summary>
     Public Sub StopAll()
         SyncLock _lock
