@@ -24,6 +24,7 @@ Friend NotInheritable Class Balloon
         Size = New Size(BalloonWidth, 60)
 
         _frame.Dock = DockStyle.Fill
+        _label.UseAliasedText = False
         _label.WordWrap = True
         _label.AutoSizeHeightToText = True
         _label.Dock = DockStyle.Top

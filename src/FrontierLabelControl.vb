@@ -196,8 +196,11 @@ Partial Public Class FrontierLabelControl
             Font = New Font("Microsoft Sans Serif", 8.25F, FontStyle.Regular, GraphicsUnit.Point)
         End If
 
-        ' Transparent background and no padding, like a plain label.
+        ' Transparent background and no padding, like a plain label. The flag keeps this default
+        ' from counting as a caller's BackColor, so parent snapping can still replace it.
+        _internalBackColorChange = True
         BackColor = Color.Transparent
+        _internalBackColorChange = False
         Padding = New System.Windows.Forms.Padding(0)
 
         UpdateAutosize()
