@@ -85,6 +85,19 @@ Public Class SpeechTests
     End Sub
 
     <Fact>
+    Public Sub WithOptionalSAPI4_AndNoEngineUnderMono_TheBalloonAloneSpeaks()
+        Run(Sub()
+                Dim finished As New List(Of Integer)
+                Dim a = Speaker(finished)
+                a.OptionalSAPI4 = True
+                Dim token = a.Speak("Nobody reads this aloud", 300)
+                Assert.True(TheBalloon().Visible)
+                Assert.True(WaitUntil(Function() finished.Contains(token)))
+                Assert.False(TheBalloon().Visible)
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub HidingTheControl_EndsTheBalloonEarly()
         Run(Sub()
                 Dim finished As New List(Of Integer)
