@@ -68,8 +68,8 @@ Public Class ActEngine
     ''' </summary>
     Public Sub Load(path As String)
         Dim data As Byte() = File.ReadAllBytes(path)
-        If data.Length < 8 OrElse data(0) <> AscW("L"c) OrElse data(1) <> AscW("P"c) OrElse data(2) <> 1 OrElse data(3) <> 0 OrElse
-           BitConverter.ToUInt16(data, 6) <> 1 Then
+        If data.Length < 4 OrElse data(0) <> AscW("L"c) OrElse data(1) <> AscW("P"c) OrElse data(2) <> 1 OrElse data(3) <> 0 OrElse
+           (data.Length >= 8 AndAlso BitConverter.ToUInt16(data, 6) <> 1) Then
             If Not ShownBlockedActWarning AndAlso LicenseManager.UsageMode <> LicenseUsageMode.Designtime Then
                 ShownBlockedActWarning = True
                 Dim popup As New ErrorForm()
