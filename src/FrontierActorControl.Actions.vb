@@ -48,9 +48,8 @@ Partial Public Class FrontierActorControl
             wavPath = resolved
         End If
 
-        ' Assign unique token for this request.
-        Dim token As Integer = _nextSpeakToken
-        _nextSpeakToken += 1
+        ' Assign unique token for this request, atomically, as callers may be on several threads.
+        Dim token As Integer = Threading.Interlocked.Increment(_nextSpeakToken) - 1
 
         ' Resolve duration once, up front (avoid recomputation later).
         Dim d As Integer = durationMs
@@ -87,9 +86,8 @@ Partial Public Class FrontierActorControl
         ' Non-blocking queued speak request.
         If IsInDesigner() Then Return 0
 
-        ' Assign unique token for this request.
-        Dim token As Integer = _nextSpeakToken
-        _nextSpeakToken += 1
+        ' Assign unique token for this request, atomically, as callers may be on several threads.
+        Dim token As Integer = Threading.Interlocked.Increment(_nextSpeakToken) - 1
 
         ' Resolve duration once, up front (avoid recomputation later).
         Dim d As Integer = durationMs
@@ -119,14 +117,21 @@ Partial Public Class FrontierActorControl
         ' A zero token means design time; nothing was queued, so there is nothing to wait for.
         If token = 0 Then Exit Sub
 
-        ' Use existing SpeakFinished / _pendingWaitEvent infrastructure.
+        ' Use existing SpeakFinished / _pendingWaitEvents infrastructure, one event per token.
         Dim mre As New Threading.ManualResetEvent(False)
-        _pendingWaitToken = token
-        _pendingWaitEvent = mre
+        SyncLock _pendingWaitEvents
+            _pendingWaitEvents(token) = mre
+        End SyncLock
 
         AddHandler SpeakFinished, AddressOf SpeakFinished_WaitShim
         Try
-            If timeoutMs < 0 Then
+            If Not Me.InvokeRequired Then
+                ' On the UI thread the wait pumps messages, so the hide timer can end the request.
+                Dim clock As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+                While Not mre.WaitOne(10) AndAlso (timeoutMs < 0 OrElse clock.ElapsedMilliseconds < timeoutMs)
+                    Application.DoEvents()
+                End While
+            ElseIf timeoutMs < 0 Then
                 mre.WaitOne()
             Else
                 mre.WaitOne(timeoutMs, False)
@@ -135,18 +140,21 @@ Partial Public Class FrontierActorControl
             ' Removed and cleared in Finally so a timed-out wait leaves no handler or event
             ' behind.
             RemoveHandler SpeakFinished, AddressOf SpeakFinished_WaitShim
-            _pendingWaitToken = 0
-            _pendingWaitEvent = Nothing
+            SyncLock _pendingWaitEvents
+                _pendingWaitEvents.Remove(token)
+            End SyncLock
         End Try
     End Sub
 
     Private Sub SpeakFinished_WaitShim(token As Integer)
-        If _pendingWaitEvent Is Nothing Then Exit Sub
-        ' The token is compared because SpeakFinished fires for every request, not only the
-        ' awaited one.
-        If token = _pendingWaitToken Then
-            _pendingWaitEvent.Set()
-        End If
+        ' The token is looked up because SpeakFinished fires for every request, not only the
+        ' awaited ones.
+        SyncLock _pendingWaitEvents
+            Dim mre As Threading.ManualResetEvent = Nothing
+            If _pendingWaitEvents.TryGetValue(token, mre) Then
+                mre.Set()
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -367,20 +375,14 @@ Partial Public Class FrontierActorControl
 
     Private Sub HideBalloon()
         ' Stop the tracking timer and hide the balloon.
-        If _balloon Is Nothing OrElse _balloon.IsDisposed Then
-            ' If the balloon is gone, the speak state is reset, but no event is raised and the
-            ' queue is not advanced.
-            _balloonTrackTimer.Stop()
-            _isSpeaking = False
-            _currentSpeakToken = 0
-            _currentSpeakIsFinalPage = False
-            Exit Sub
+        ' If the balloon is gone, the request still ends below: SpeakFinished is raised and the
+        ' queue advances.
+        If _balloon IsNot Nothing AndAlso Not _balloon.IsDisposed Then
+            _balloon.StopScrolling()
+            _balloon.SignalHidden()
+
+            If _balloon.Visible Then _balloon.Hide()
         End If
-
-        _balloon.StopScrolling()
-        _balloon.SignalHidden()
-
-        If _balloon.Visible Then _balloon.Hide()
         _balloonTrackTimer.Stop()
 
         ' CAPTURE what we need *before* we clear token / flags.
@@ -775,7 +777,8 @@ Partial Public Class FrontierActorControl
         _engine.TransparencyTolerance = _transparencyTolerance
 
         Try
-            ' Normal path
+            ' Normal path; the engine made above is disposed before it is replaced.
+            _engine.Dispose()
             _engine = New ActEngine()
             _engine.SetSoundOwnerHwnd(Me.Handle)
             _engine.AutoIdleEnabled = _autoIdle

@@ -65,11 +65,13 @@ Partial Public Class FrontierActorControl
         _isSpeaking = False
 
         ' If a blocking SpeakBlocking() is waiting for the current token, release it.
-        If _pendingWaitEvent IsNot Nothing Then
+        SyncLock _pendingWaitEvents
             ' Set without checking the token, so a SpeakBlocking caller whose request was just
             ' dropped from the queue is released too.
-            _pendingWaitEvent.Set()
-        End If
+            For Each mre As Threading.ManualResetEvent In _pendingWaitEvents.Values
+                mre.Set()
+            Next
+        End SyncLock
 
         ' If we abort a speak mid-flight, ensure the SpeakFinished event behavior
         ' still happens for the CURRENT speak token, and DO NOT advance the queue.
@@ -206,12 +208,10 @@ Partial Public Class FrontierActorControl
     ''' </summary>
     Private _nextSpeakToken As Integer = 1
 
-    Private _pendingWaitToken As Integer = 0
     ''' <summary>
-    ''' Only one blocking wait is tracked at a time; a second SpeakBlocking call replaces these
-    ''' fields.
+    ''' One event per token that a SpeakBlocking call waits for, so overlapping calls each get theirs.
     ''' </summary>
-    Private _pendingWaitEvent As Threading.ManualResetEvent = Nothing
+    Private ReadOnly _pendingWaitEvents As New Dictionary(Of Integer, Threading.ManualResetEvent)()
 
     ' ---------- Optional transparency color-key on top of engine ----------
     Private _transparencyColor As Color = Color.Empty   ' Empty = disabled

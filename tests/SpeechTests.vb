@@ -133,6 +133,43 @@ Public Class SpeechTests
                 worker.Start()
                 Assert.True(WaitUntil(Function() returned, 1500))
                 Assert.Equal(1, finished.Count)
+
+                ' On the UI thread itself the wait lets the hide timer end the request.
+                a.StopSpeaking()
+                finished.Clear()
+                a.SpeakBlocking("From the UI thread", 300, timeoutMs:=4000)
+                Assert.Equal(1, finished.Count)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TwoOverlappingSpeakBlockingCalls_BothReturn()
+        Run(Sub()
+                Dim finished As New List(Of Integer)
+                Dim a = Speaker(finished)
+                Dim returned As Integer = 0
+                For Each text As String In New String() {"First", "Second"}
+                    Dim worker As New Thread(Sub()
+                                                 a.SpeakBlocking(text, 400)
+                                                 Interlocked.Increment(returned)
+                                             End Sub) With {.IsBackground = True}
+                    worker.Start()
+                Next
+                Assert.True(WaitUntil(Function() returned = 2, 4000))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheBalloonWhileItShows_StillEndsTheRequest_AndTheQueueGoesOn()
+        Run(Sub()
+                Dim finished As New List(Of Integer)
+                Dim a = Speaker(finished)
+                Dim first = a.Speak("First", 800)
+                Dim second = a.Speak("Second", 300)
+                Application.DoEvents()
+                TheBalloon().Close()
+                Assert.True(WaitUntil(Function() finished.Count = 2))
+                Assert.Equal(New Integer() {first, second}, finished.ToArray())
             End Sub)
     End Sub
 End Class
