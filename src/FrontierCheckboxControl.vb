@@ -87,6 +87,8 @@ Public Class FrontierCheckboxControl
     Private _snapBackColorToParent As Boolean = True
     Private _userBackColorSet As Boolean = False
     Private _internalBackColorChange As Boolean = False
+    ''' <summary>The parent whose BackColorChanged is hooked, so a move unhooks it.</summary>
+    Private _hookedParent As Control = Nothing
 
 #End Region
 
@@ -442,13 +444,15 @@ Public Class FrontierCheckboxControl
     Private Sub AddRemoveParentHandlers()
         Try
             ' Removing before adding keeps at most one subscription on this parent when the same
-            ' parent is set again.
+            ' parent is set again; the old parent is unhooked too.
+            If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             If Parent IsNot Nothing Then RemoveHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
         Catch
         End Try
 
         Try
             If Parent IsNot Nothing Then AddHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
+            _hookedParent = Parent
         Catch
         End Try
     End Sub
@@ -747,7 +751,8 @@ Public Class FrontierCheckboxControl
             Exit Sub
         End If
 
-        If e.KeyCode = Keys.Space OrElse e.KeyCode = Keys.Enter Then
+        ' Only a key whose key down showed the pressed look here toggles.
+        If (e.KeyCode = Keys.Space OrElse e.KeyCode = Keys.Enter) AndAlso _state = VisualState.Pressed Then
             e.Handled = True
             e.SuppressKeyPress = True
             ToggleFromUser()

@@ -68,6 +68,7 @@ Public Class FrontierOfficeButtonControl
     Private _snapBackColorToParent As Boolean = True
     Private _userBackColorSet As Boolean = False        ' set when user explicitly sets BackColor
     Private _internalBackColorChange As Boolean = False ' guard to distinguish internal vs. user changes
+    Private _hookedParent As Control = Nothing           ' the parent whose BackColorChanged is hooked
 
     ' ===== Click suppression while pressed/animating =====
     Private _suppressBaseClick As Boolean = False
@@ -167,6 +168,8 @@ Public Class FrontierOfficeButtonControl
 
         tile1.Dispose() : tile2.Dispose() : tile3.Dispose() : tile4.Dispose()
         sheet.Dispose()
+        ' The resource getter returned a fresh bitmap, copied above.
+        sheetBmp.Dispose()
 
         ' The disabled tile is built from the already-masked Normal tile, so it keeps the same
         ' transparent outline. If Normal is Nothing, this is Nothing too.
@@ -324,12 +327,15 @@ Public Class FrontierOfficeButtonControl
     Protected Overrides Sub OnParentChanged(e As EventArgs)
         MyBase.OnParentChanged(e)
         Try
+            ' The parent that was left is unhooked first.
+            If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             If Me.Parent IsNot Nothing Then
                 ' Removing before adding keeps a single subscription when the same parent is
                 ' assigned again.
                 RemoveHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
                 AddHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
+            _hookedParent = Me.Parent
         Catch
             ' ignore
         End Try
@@ -601,7 +607,8 @@ Public Class FrontierOfficeButtonControl
             Exit Sub
         End If
 
-        If e.KeyCode = Keys.Space OrElse e.KeyCode = Keys.Enter Then
+        ' Only a key whose key down showed the pressed look here clicks.
+        If (e.KeyCode = Keys.Space OrElse e.KeyCode = Keys.Enter) AndAlso _state = VisualState.Pressed Then
             e.Handled = True
             e.SuppressKeyPress = True
             StartClickAnimation(raiseClickAtEnd:=True)

@@ -72,6 +72,8 @@ Partial Public Class FrontierRgnwndButtonControl
     Private _snapBackColorToParent As Boolean = True
     Private _userBackColorSet As Boolean = False
     Private _internalBackColorChange As Boolean = False
+    ''' <summary>The parent whose BackColorChanged is hooked, so a move unhooks it.</summary>
+    Private _hookedParent As Control = Nothing
 
     Private ReadOnly _animTimer As New Timer()
     Private _animSequence As Integer() = New Integer() {}
@@ -257,6 +259,8 @@ Partial Public Class FrontierRgnwndButtonControl
         bmBegin.Dispose()
         bmMiddle.Dispose()
         bmEnd.Dispose()
+        ' Each resource getter returns a fresh bitmap, so those go too.
+        srcBegin.Dispose() : srcMiddle.Dispose() : srcEnd.Dispose()
 
         Me.Invalidate()
     End Sub
@@ -277,12 +281,15 @@ Partial Public Class FrontierRgnwndButtonControl
         MyBase.OnParentChanged(e)
         'listen to parent's BackColor
         Try
+            ' The parent that was left is unhooked first.
+            If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             If Me.Parent IsNot Nothing Then
                 ' Removing before adding keeps the handler from being attached twice when the same
                 ' parent is assigned again.
                 RemoveHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
                 AddHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
+            _hookedParent = Me.Parent
         Catch
             ' If some designer weird stuff happens as Parent becomes Nothing toward the end of disposal cycle, ignore, just synchronize as-is
         End Try
@@ -543,7 +550,8 @@ Partial Public Class FrontierRgnwndButtonControl
     Protected Overrides Sub OnKeyUp(e As KeyEventArgs)
         MyBase.OnKeyUp(e)
         If Not Me.Enabled Then Exit Sub
-        If e.KeyCode = Keys.Space OrElse e.KeyCode = Keys.Enter Then
+        ' Only a key whose key down showed the pressed look here clicks.
+        If (e.KeyCode = Keys.Space OrElse e.KeyCode = Keys.Enter) AndAlso _state = VisualState.Pressed Then
             e.Handled = True : e.SuppressKeyPress = True
             ' Suppress base click and drive through animation
             _suppressBaseClick = True

@@ -117,6 +117,10 @@ Public Class FrontierRgnwndControl
             Return _balloonBackColor
         End Get
         Set(value As Color)
+            ' Children still in the old balloon colour took it as a default, so they follow.
+            For Each c As Control In _contentPanel.Controls
+                If c.BackColor = _balloonBackColor Then c.BackColor = value
+            Next
             _balloonBackColor = value
             ApplyChildColors()
             Invalidate()

@@ -36,6 +36,8 @@ Public Class FrontierScrollbarControl
     Private _snapBackColorToParent As Boolean = True
     Private _userBackColorSet As Boolean = False
     Private _internalBackColorChange As Boolean = False
+    ''' <summary>The parent whose BackColorChanged is hooked, so a move unhooks it.</summary>
+    Private _hookedParent As Control = Nothing
 
     Private _smallChange As Integer = 1
     Private _largeChange As Integer = 10
@@ -596,9 +598,21 @@ Public Class FrontierScrollbarControl
             Return
         End If
 
-        Select Case e.KeyCode
-            ' Down and Left both decrease the value, so the value runs from left to right and from
-            ' bottom to top for the keys.
+        ' The vertical geometry puts the minimum at the top, so there Up and Down, and PageUp and
+        ' PageDown, trade places to move the thumb the way the key points.
+        Dim keyCode As Keys = e.KeyCode
+        If _orientation = FrontierBobScrollbarOrientation.Vertical Then
+            Select Case keyCode
+                Case Keys.Up : keyCode = Keys.Down
+                Case Keys.Down : keyCode = Keys.Up
+                Case Keys.PageUp : keyCode = Keys.PageDown
+                Case Keys.PageDown : keyCode = Keys.PageUp
+            End Select
+        End If
+
+        Select Case keyCode
+            ' Down and Left both decrease the value, so the thumb moves left, or up once the swap
+            ' above has turned the Up key into Down.
             Case Keys.Left, Keys.Down
                 SetValue(_value - _smallChange, True)
                 e.Handled = True
@@ -673,6 +687,8 @@ Public Class FrontierScrollbarControl
 
     Private Sub AddRemoveParentHandlers()
         Try
+            ' The parent that was left is unhooked as well.
+            If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             If Parent IsNot Nothing Then
                 ' Removing before adding leaves at most one subscription on the current parent,
                 ' even when this runs more than once for it.
@@ -685,6 +701,7 @@ Public Class FrontierScrollbarControl
             If Parent IsNot Nothing Then
                 AddHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
+            _hookedParent = Parent
         Catch
         End Try
     End Sub
@@ -722,6 +739,8 @@ Public Class FrontierScrollbarControl
     ''' example, a horizontal control 300x50 becomes 300x24, while 120x22 is left alone.
     ''' </summary>
     Private Sub ApplyRecommendedSize()
+        ' Cleared first, so the old orientation's minimum does not clamp the new size.
+        MinimumSize = Size.Empty
         If _orientation = FrontierBobScrollbarOrientation.Horizontal Then
             If Width < 80 Then
                 Width = 160

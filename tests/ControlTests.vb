@@ -52,6 +52,9 @@ Public Class ControlTests
                 Assert.Same(r.ContentPanel, own.Parent)
                 Assert.Equal(Color.Pink, plain.BackColor)
                 Assert.Equal(Color.Green, own.BackColor)
+                r.BalloonBackColor = Color.Yellow
+                Assert.Equal(Color.Yellow, plain.BackColor)
+                Assert.Equal(Color.Green, own.BackColor)
             End Sub)
     End Sub
 
@@ -111,6 +114,9 @@ Public Class ControlTests
                 Dim changes = 0
                 AddHandler cb.CheckedChanged, Sub() changes += 1
                 Host(cb)
+                ' A key up whose key down went elsewhere.
+                Send(cb, &H101, Keys.Space, 1)
+                Pump(300)
                 MouseDown(cb, 5, 5)
                 MouseUp(cb, 300, 5)
                 cb.Enabled = False
@@ -139,12 +145,19 @@ Public Class ControlTests
                     Pump(150)
                     Assert.Equal(1, clicks)
 
+                    ' A key up whose key down went elsewhere does nothing; a whole key press clicks.
+                    Send(b, &H101, Keys.Enter, 1)
+                    Pump(150)
+                    Assert.Equal(1, clicks)
+                    Key(b, Keys.Enter)
+                    Assert.True(WaitUntil(Function() clicks = 2))
+
                     MouseDown(b, 5, 5)
                     MouseUp(b, 300, 5)
                     Click(b)
                     b.Enabled = False
                     Pump(200)
-                    Assert.Equal(1, clicks)
+                    Assert.Equal(2, clicks)
                 Next
             End Sub)
     End Sub
@@ -164,6 +177,15 @@ Public Class ControlTests
                 Key(sb, Keys.PageDown)
                 Assert.Equal(0, sb.Value)
                 Assert.Equal(4, changes)
+
+                ' Upright, the minimum is at the top, so Down and PageDown move the thumb down.
+                Dim upright As New FrontierScrollbarControl() With {.Orientation = FrontierScrollbarControl.FrontierBobScrollbarOrientation.Vertical, .Maximum = 20, .SmallChange = 2, .LargeChange = 7}
+                Host(upright)
+                Key(upright, Keys.Down)
+                Key(upright, Keys.PageDown)
+                Assert.Equal(9, upright.Value)
+                Key(upright, Keys.Up)
+                Assert.Equal(7, upright.Value)
 
                 sb.Value = 99
                 Assert.Equal(20, sb.Value)
