@@ -65,6 +65,8 @@ Public Class FrontierActorCursorControl
     End Sub
 
     Private Sub AddHandlerRecursive(root As Control)
+        ' Removing first keeps one subscription per control when a tree is hooked again.
+        RemoveHandler root.ControlAdded, AddressOf OnAnyControlAdded
         AddHandler root.ControlAdded, AddressOf OnAnyControlAdded
 
         For Each ctl As Control In root.Controls
@@ -335,7 +337,15 @@ Public Class FrontierActorCursorControl
                 "cursor",
                 Reflection.BindingFlags.Instance Or
                 Reflection.BindingFlags.NonPublic)
-            If fi Is Nothing Then Return False
+            If fi Is Nothing Then
+                ' Without that field the cursor lives in the property store, which
+                ' ShouldSerializeCursor reads.
+                Dim mi = GetType(Control).GetMethod(
+                    "ShouldSerializeCursor",
+                    Reflection.BindingFlags.Instance Or
+                    Reflection.BindingFlags.NonPublic)
+                Return mi IsNot Nothing AndAlso CBool(mi.Invoke(c, Nothing))
+            End If
 
             Dim value = fi.GetValue(c)
             Return value IsNot Nothing

@@ -180,6 +180,8 @@ Partial Public Class FrontierLabelControl
     ' avoids re-applying parent background color after user intentionally sets backcolor
     Private _userBackColorSet As Boolean = False
     Private _internalBackColorChange As Boolean = False
+    ''' <summary>The parent whose BackColorChanged is hooked, so a move unhooks it.</summary>
+    Private _hookedParent As Control = Nothing
 
     ' -----------------------------------------------------------------------
     ' Constructor
@@ -254,7 +256,8 @@ Partial Public Class FrontierLabelControl
         ' Remove then add to avoid double-handlers if re-parented.
         Try
             ' The handler is removed before it is added, so repeated parent changes leave at most
-            ' one subscription on the current parent.
+            ' one subscription on the current parent, and none on the old one.
+            If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             If Parent IsNot Nothing Then
                 RemoveHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
@@ -266,6 +269,7 @@ Partial Public Class FrontierLabelControl
             If Parent IsNot Nothing Then
                 AddHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
+            _hookedParent = Parent
         Catch
             ' ignore
         End Try
@@ -447,18 +451,18 @@ Partial Public Class FrontierLabelControl
 
         Dim hdc As IntPtr = IntPtr.Zero
         Dim oldFont As IntPtr = IntPtr.Zero
+        Dim g As Graphics = Nothing
 
         Try
-            Using g As Graphics = CreateGraphics()
-                hdc = g.GetHdc()
-                oldFont = SelectObject(hdc, _hfontAliased)
+            g = CreateGraphics()
+            hdc = g.GetHdc()
+            oldFont = SelectObject(hdc, _hfontAliased)
 
-                DrawTextW(hdc, s, s.Length, r, flags)
+            DrawTextW(hdc, s, s.Length, r, flags)
 
-                Dim w As Integer = Math.Max(0, r.Right - r.Left)
-                Dim h As Integer = Math.Max(0, r.Bottom - r.Top)
-                Return New Size(w, h)
-            End Using
+            Dim w As Integer = Math.Max(0, r.Right - r.Left)
+            Dim h As Integer = Math.Max(0, r.Bottom - r.Top)
+            Return New Size(w, h)
         Catch
             ' fallback
             Return TextRenderer.MeasureText(s, Font)
@@ -466,12 +470,14 @@ Partial Public Class FrontierLabelControl
             Try
                 If hdc <> IntPtr.Zero Then
                     ' The original font is selected back so the cached HFONT does not stay
-                    ' selected in this DC.
+                    ' selected in this DC, then the DC is released, both before the Graphics goes.
                     If oldFont <> IntPtr.Zero Then SelectObject(hdc, oldFont)
+                    g.ReleaseHdc(hdc)
                 End If
             Catch
                 ' ignore
             End Try
+            If g IsNot Nothing Then g.Dispose()
         End Try
     End Function
 

@@ -18,8 +18,10 @@ Friend Class FrontierRgnwndControlDesigner
 
     Public Overrides ReadOnly Property SelectionRules() As System.Windows.Forms.Design.SelectionRules
         Get
-            ' The balloon can be moved and sized from every edge in the designer.
-            Return Windows.Forms.Design.SelectionRules.Moveable Or
+            ' The balloon can be moved and sized from every edge in the designer; Visible gives it
+            ' the selection frame and grab handles.
+            Return Windows.Forms.Design.SelectionRules.Visible Or
+                   Windows.Forms.Design.SelectionRules.Moveable Or
                    Windows.Forms.Design.SelectionRules.TopSizeable Or
                    Windows.Forms.Design.SelectionRules.BottomSizeable Or
                    Windows.Forms.Design.SelectionRules.LeftSizeable Or

@@ -117,6 +117,10 @@ Friend NotInheritable Class Sapi4Host
                 HandleSpeak(item)
             End If
         End While
+
+        ' The engine is released on its own thread, before that thread's apartment ends.
+        Dim tts As Object = _ttsObj
+        If tts IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(tts) Then Runtime.InteropServices.Marshal.ReleaseComObject(tts)
     End Sub
 
     Private Function CreateTts() As Object
