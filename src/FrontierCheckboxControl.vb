@@ -443,10 +443,9 @@ Public Class FrontierCheckboxControl
 
     Private Sub AddRemoveParentHandlers()
         Try
-            ' Removing before adding keeps at most one subscription on this parent when the same
-            ' parent is set again; the old parent is unhooked too.
+            ' Removing from the parent it was added to before adding keeps at most one
+            ' subscription, on the current parent only.
             If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
-            If Parent IsNot Nothing Then RemoveHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
         Catch
         End Try
 

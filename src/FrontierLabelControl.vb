@@ -255,11 +255,10 @@ Partial Public Class FrontierLabelControl
     Private Sub AddRemoveParentHandlers()
         ' Remove then add to avoid double-handlers if re-parented.
         Try
-            ' The handler is removed before it is added, so repeated parent changes leave at most
-            ' one subscription on the current parent, and none on the old one.
-            If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
-            If Parent IsNot Nothing Then
-                RemoveHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
+            ' The handler is removed from the parent it was added to before it is added, so
+            ' repeated parent changes leave at most one subscription, on the current parent.
+            If _hookedParent IsNot Nothing Then
+                RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
         Catch
             ' ignore

@@ -327,12 +327,10 @@ Public Class FrontierOfficeButtonControl
     Protected Overrides Sub OnParentChanged(e As EventArgs)
         MyBase.OnParentChanged(e)
         Try
-            ' The parent that was left is unhooked first.
+            ' Removing from the parent it was added to before adding keeps a single subscription,
+            ' also when the same parent is assigned again.
             If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             If Me.Parent IsNot Nothing Then
-                ' Removing before adding keeps a single subscription when the same parent is
-                ' assigned again.
-                RemoveHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
                 AddHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
             _hookedParent = Me.Parent

@@ -281,12 +281,10 @@ Partial Public Class FrontierRgnwndButtonControl
         MyBase.OnParentChanged(e)
         'listen to parent's BackColor
         Try
-            ' The parent that was left is unhooked first.
+            ' Removing from the parent it was added to before adding keeps the handler from being
+            ' attached twice, also when the same parent is assigned again.
             If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             If Me.Parent IsNot Nothing Then
-                ' Removing before adding keeps the handler from being attached twice when the same
-                ' parent is assigned again.
-                RemoveHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
                 AddHandler Me.Parent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
             _hookedParent = Me.Parent

@@ -687,12 +687,10 @@ Public Class FrontierScrollbarControl
 
     Private Sub AddRemoveParentHandlers()
         Try
-            ' The parent that was left is unhooked as well.
-            If _hookedParent IsNot Nothing Then RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
-            If Parent IsNot Nothing Then
-                ' Removing before adding leaves at most one subscription on the current parent,
-                ' even when this runs more than once for it.
-                RemoveHandler Parent.BackColorChanged, AddressOf Parent_BackColorChanged
+            If _hookedParent IsNot Nothing Then
+                ' Removing from the parent it was added to before adding leaves at most one
+                ' subscription, on the current parent, even when this runs more than once for it.
+                RemoveHandler _hookedParent.BackColorChanged, AddressOf Parent_BackColorChanged
             End If
         Catch
         End Try
