@@ -15,8 +15,8 @@ Public Class ActEngine
 
     Private Const IdleActionId As Integer = 1
     Private Const HeaderSize As Integer = 18
-    Private Shared ReadOnly _showActionIds As New HashSet2(Of Integer)({2, 32})
-    Private Shared ReadOnly _hideActionIds As New HashSet2(Of Integer)({3, 31})
+    Private Shared ReadOnly _showActionIds As New HashSet(Of Integer)({2, 32})
+    Private Shared ReadOnly _hideActionIds As New HashSet(Of Integer)({3, 31})
 
     Private ReadOnly _poses As New List(Of Byte())()
     Private ReadOnly _sounds As New List(Of Byte())()

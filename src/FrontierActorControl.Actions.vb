@@ -685,7 +685,7 @@ Partial Public Class FrontierActorControl
         If ids Is Nothing OrElse ids.Length = 0 Then Exit Sub
 
         ' Ids 1, 2, 3, 31 and 32 are never picked; the show and hide ids are among them.
-        Dim toHideShow As New HashSet2(Of Integer)({1, 2, 3, 31, 32})
+        Dim toHideShow As New HashSet(Of Integer)({1, 2, 3, 31, 32})
 
         ' Filter to allowed actions
         Dim candidates As New List(Of Integer)(ids.Length)
