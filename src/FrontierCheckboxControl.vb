@@ -1114,7 +1114,7 @@ Public Class FrontierCheckboxControl
     ''' </summary>
     Private Sub SafeDispose(Of T As Class)(ByRef obj As T)
         Try
-            Dim d = TryCast(TryCast(obj, Object), IDisposable)
+            Dim d = TryCast(obj, IDisposable)
             If d IsNot Nothing Then d.Dispose()
         Catch
         Finally
@@ -1228,16 +1228,16 @@ Public Class FrontierCheckboxControl
                 PlaySound(p, IntPtr.Zero, SND_ASYNC Or SND_MEMORY Or SND_NODEFAULT Or SND_NOSTOP)
 
                 ' Free our unmanaged buffer after a conservative async delay.
-                Dim tMsc = EstimateWavDurationMs(wav)
-                Dim tP = p
+                Dim playMs = EstimateWavDurationMs(wav)
+                Dim bufferToFree = p
                 Dim th As New Thread(
                     Sub()
                         Try
-                            Thread.Sleep(Math.Max(150, tMsc + 150))
+                            Thread.Sleep(Math.Max(150, playMs + 150))
                         Catch
                         End Try
                         Try
-                            If tP <> IntPtr.Zero Then Marshal.FreeHGlobal(tP)
+                            If bufferToFree <> IntPtr.Zero Then Marshal.FreeHGlobal(bufferToFree)
                         Catch
                         End Try
                     End Sub

@@ -298,12 +298,12 @@ Partial Public Class FrontierLabelControl
 
         ' For a FrontierRgnwndControl parent, snap to its BalloonBackColor (looked up by name).
         Try
-            Dim f As System.Type = Parent.[GetType]()
+            Dim parentType As System.Type = Parent.[GetType]()
             ' The parent is matched by type name, ignoring case, and read through reflection. The
             ' property must be named BalloonBackColor and be of type Color, or the BackColor stays
             ' as it is.
-            If String.Equals(f.Name, "FrontierRgnwndControl", StringComparison.OrdinalIgnoreCase) Then
-                Dim balloonBackColorProperty As System.Reflection.PropertyInfo = f.GetProperty("BalloonBackColor")
+            If String.Equals(parentType.Name, "FrontierRgnwndControl", StringComparison.OrdinalIgnoreCase) Then
+                Dim balloonBackColorProperty As System.Reflection.PropertyInfo = parentType.GetProperty("BalloonBackColor")
                 If balloonBackColorProperty IsNot Nothing AndAlso balloonBackColorProperty.PropertyType Is GetType(System.Drawing.Color) Then
                     Dim value As Object = balloonBackColorProperty.GetValue(Parent, Nothing)
                     Dim balloonBackColor As System.Drawing.Color

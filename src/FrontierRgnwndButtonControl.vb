@@ -341,7 +341,7 @@ Partial Public Class FrontierRgnwndButtonControl
         End If
 
         Dim textRect As Rectangle = GetTextRect()
-        e.Graphics.TextRenderingHint = CType(If(_useAliasedText, System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit, System.Drawing.Text.TextRenderingHint.AntiAliasGridFit), System.Drawing.Text.TextRenderingHint)
+        e.Graphics.TextRenderingHint = If(_useAliasedText, System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit, System.Drawing.Text.TextRenderingHint.AntiAliasGridFit)
 
         ' Draw text
         Using b As New SolidBrush(If(Me.Enabled, Me.ForeColor, SystemColors.GrayText))
@@ -365,10 +365,9 @@ Partial Public Class FrontierRgnwndButtonControl
     End Sub
 
     Private Sub DrawThreeSlice(g As Graphics, leftBmp As Bitmap, midBmp As Bitmap, rightBmp As Bitmap)
-        Dim frameHeight As Integer = FrameH
         ' The 22-pixel frame is centred vertically and never stretched in height; at a height of
         ' 40 the top is at 9. A control shorter than 22 starts at 0 and clips at the bottom.
-        Dim top As Integer = (Me.ClientSize.Height - frameHeight) \ 2
+        Dim top As Integer = (Me.ClientSize.Height - FrameH) \ 2
         If top < 0 Then top = 0
 
         Dim leftW As Integer = leftBmp.Width
@@ -386,16 +385,16 @@ Partial Public Class FrontierRgnwndButtonControl
         ' When the two caps are wider than the control, the middle is skipped and the right cap is
         ' drawn against the right edge, overlapping the left cap.
         If leftW + rightW > total Then
-            g.DrawImage(leftBmp, New Rectangle(0, top, Math.Min(leftW, total), frameHeight), New Rectangle(0, 0, Math.Min(leftW, total), frameHeight), GraphicsUnit.Pixel)
+            g.DrawImage(leftBmp, New Rectangle(0, top, Math.Min(leftW, total), FrameH), New Rectangle(0, 0, Math.Min(leftW, total), FrameH), GraphicsUnit.Pixel)
             Dim rx As Integer = Math.Max(0, total - rightW)
             Dim rw As Integer = Math.Min(rightW, total)
-            g.DrawImage(rightBmp, New Rectangle(rx, top, rw, frameHeight), New Rectangle(0, 0, rw, frameHeight), GraphicsUnit.Pixel)
+            g.DrawImage(rightBmp, New Rectangle(rx, top, rw, FrameH), New Rectangle(0, 0, rw, FrameH), GraphicsUnit.Pixel)
         Else
-            g.DrawImage(leftBmp, New Rectangle(0, top, leftW, frameHeight), New Rectangle(0, 0, leftW, frameHeight), GraphicsUnit.Pixel)
+            g.DrawImage(leftBmp, New Rectangle(0, top, leftW, FrameH), New Rectangle(0, 0, leftW, FrameH), GraphicsUnit.Pixel)
             If midTargetW > 0 Then
-                g.DrawImage(midBmp, New Rectangle(leftW, top, midTargetW, frameHeight), New Rectangle(0, 0, midBmp.Width, frameHeight), GraphicsUnit.Pixel)
+                g.DrawImage(midBmp, New Rectangle(leftW, top, midTargetW, FrameH), New Rectangle(0, 0, midBmp.Width, FrameH), GraphicsUnit.Pixel)
             End If
-            g.DrawImage(rightBmp, New Rectangle(leftW + midTargetW, top, rightW, frameHeight), New Rectangle(0, 0, rightW, frameHeight), GraphicsUnit.Pixel)
+            g.DrawImage(rightBmp, New Rectangle(leftW + midTargetW, top, rightW, FrameH), New Rectangle(0, 0, rightW, FrameH), GraphicsUnit.Pixel)
         End If
     End Sub
 
@@ -623,7 +622,7 @@ Partial Public Class FrontierRgnwndButtonControl
 #Region "Default sizing"
 
     Private Sub UpdatePreferredSize()
-        Dim minH As Integer = Math.Max(30, 30)
+        Dim minH As Integer = 30
         ' The minimum 140 by 30 is applied only at construction; the designer size of 64 by 40
         ' becomes 140 by 40.
         If Me.Height < minH Then Me.Height = minH

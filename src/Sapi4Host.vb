@@ -152,14 +152,14 @@ Friend NotInheritable Class Sapi4Host
         End If
 
         Try
-            Dim sgGuid As String = item.ModeGuid.Trim()
+            Dim modeGuid As String = item.ModeGuid.Trim()
             ' An empty mode GUID keeps whatever voice is currently selected.
-            If sgGuid.Length > 0 AndAlso
-               Not String.Equals(sgGuid, _lastModeGuid, StringComparison.OrdinalIgnoreCase) Then
-                TrySelectModeByGuid(_ttsObj, sgGuid)
+            If modeGuid.Length > 0 AndAlso
+               Not String.Equals(modeGuid, _lastModeGuid, StringComparison.OrdinalIgnoreCase) Then
+                TrySelectModeByGuid(_ttsObj, modeGuid)
                 ' Recorded even if selection failed, so the same GUID is not retried for following
                 ' items.
-                _lastModeGuid = sgGuid
+                _lastModeGuid = modeGuid
             End If
 
             CallByName(_ttsObj, "Speak", CallType.Method, item.Text)
@@ -234,10 +234,6 @@ Friend NotInheritable Class Sapi4Host
         Try
             ' Waits at most 250 ms, so a Speak call still in progress can outlive Dispose.
             If _thread IsNot Nothing Then _thread.Join(250)
-        Catch
-        End Try
-
-        Try
         Catch
         End Try
 
