@@ -770,15 +770,8 @@ Partial Public Class FrontierActorControl
         If ext Is Nothing Then ext = ""
         ext = ext.ToLowerInvariant()
 
-        _engine = New ActEngine()
-        _engine.SetSoundOwnerHwnd(Me.Handle)
-        _engine.AutoIdleEnabled = _autoIdle
-        _engine.TransparencyColor = _transparencyColor
-        _engine.TransparencyTolerance = _transparencyTolerance
-
         Try
-            ' Normal path; the engine made above is disposed before it is replaced.
-            _engine.Dispose()
+            ' Normal path
             _engine = New ActEngine()
             _engine.SetSoundOwnerHwnd(Me.Handle)
             _engine.AutoIdleEnabled = _autoIdle
