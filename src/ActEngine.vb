@@ -15,8 +15,10 @@ Public Class ActEngine
 
     Private Const IdleActionId As Integer = 1
     Private Const HeaderSize As Integer = 18
-    Private Shared ReadOnly _showActionIds As New HashSet(Of Integer)({2, 32})
-    Private Shared ReadOnly _hideActionIds As New HashSet(Of Integer)({3, 31})
+    ''' <summary>Show actions make the character visible; FrontierActorControl reads these too.</summary>
+    Friend Shared ReadOnly ShowActionIds As New HashSet(Of Integer)({2, 32})
+    ''' <summary>Hide actions leave the character hidden when they finish.</summary>
+    Friend Shared ReadOnly HideActionIds As New HashSet(Of Integer)({3, 31})
 
     Private ReadOnly _poses As New List(Of Byte())()
     Private ReadOnly _sounds As New List(Of Byte())()
@@ -201,7 +203,7 @@ Public Class ActEngine
         _currentActionId = actionId
         Dim generation As Integer = _generation
 
-        If _showActionIds.Contains(actionId) Then _IsHidden = False
+        If ShowActionIds.Contains(actionId) Then _IsHidden = False
         RaiseEvent ActionStarted(actionId)
         If generation = _generation Then RunEvents()
     End Sub
@@ -242,7 +244,7 @@ Public Class ActEngine
     Private Sub FinishAction()
         Dim actionId As Integer = _currentActionId
         StopAction()
-        If _hideActionIds.Contains(actionId) Then _IsHidden = True
+        If HideActionIds.Contains(actionId) Then _IsHidden = True
         Dim generation As Integer = _generation
         RaiseEvent ActionFinished(actionId)
 

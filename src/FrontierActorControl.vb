@@ -21,11 +21,11 @@ Partial Public Class FrontierActorControl
     ''' Only after one of these actions finishes, with a hide pending, does Engine_ActionFinished
     ''' set Visible = False.
     ''' </summary>
-    Private Shared ReadOnly _hideActionIds As New HashSet(Of Integer)({3, 31})
+    Private Shared ReadOnly _hideActionIds As HashSet(Of Integer) = ActEngine.HideActionIds
     ''' <summary>
     ''' When one of these actions starts, Engine_ActionStarted makes the control visible again.
     ''' </summary>
-    Private Shared ReadOnly _showActionIds As New HashSet(Of Integer)({2, 32})
+    Private Shared ReadOnly _showActionIds As HashSet(Of Integer) = ActEngine.ShowActionIds
 
     Public Sub StopSpeaking()
         ' Stop any currently playing sound(s) tied to this control/handle.
